@@ -97,7 +97,12 @@ Module Module1
         ' Get the list of connected client Windows Servers under Radius
         ClientsSDC = RADIUSService.GetProperty(1029)
 
-        ' Nothing has been added yet, so leaving here changes nothing.
+        ' Nothing has been added yet, so leaving here changes nothing. A failed attach or lookup above
+        ' only set Err, and would send the name check below into its body, so it stops here.
+        If Err.Number Then
+            Console.WriteLine("Error adding client {0}: Error # {1} {2}", clientName, Err.Number, Err.Description)
+            Exit Sub
+        End If
         If ClientsSDC.IsNameUnique(clientName) = False Then
             Console.WriteLine("Client {0} already exists", clientName)
             Exit Sub
@@ -109,8 +114,8 @@ Module Module1
         NewClientSDO.PutProperty(1026, siteSecret)
         NewClientSDO.PutProperty(1027, 0)
         NewClientSDO.PutProperty(1024, True)
-        ' Under On Error Resume Next every failing call above only sets Err, so the check below is
-        ' the one point that stops before the service is reset.
+        ' Under On Error Resume Next every failing call above only sets Err, so the check below
+        ' stops before the service is reset.
         NewClientSDO.Apply()
         ' Error check
         If Err.Number Then

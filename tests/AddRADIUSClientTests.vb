@@ -53,5 +53,10 @@ Public Class AddRADIUSClientTests
         Dim output = Run(Path.Combine(Store, "missing", "ias.xml"), "-name:Srv1", "-address:192.0.2.10", "-secret:s")
         Assert.Contains("Error adding client Srv1: Error # ", output)
         Assert.DoesNotContain("added successfully", output)
+        ' A store that cannot be read fails the lookup, which is no sign that the name exists.
+        File.WriteAllText(Store, "not xml")
+        output = Run(Store, "-name:Srv1", "-address:192.0.2.10", "-secret:s")
+        Assert.Contains("Error adding client Srv1: Error # ", output)
+        Assert.DoesNotContain("already exists", output)
     End Sub
 End Class

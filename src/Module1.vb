@@ -20,7 +20,7 @@ Module Module1
 
         On Error Resume Next
 
-        Dim strArray() As String = System.Environment.GetCommandLineArgs()
+        Dim args() As String = System.Environment.GetCommandLineArgs()
         Dim ClientsSDC As ISdoCollection
         Dim NewClientSDO As ISdo
         Dim RADIUSService As ISdo
@@ -39,16 +39,16 @@ Module Module1
         For i = 1 To 3
             ' The option name is the text before the first colon, lowercased. For "-NAME:Srv1"
             ' InStr gives 6 and Substring(0, 5) gives "-name".
-            sLCase = LCase(strArray(i).Substring(0, InStr(strArray(i), ":") - 1))
+            sLCase = LCase(args(i).Substring(0, InStr(args(i), ":") - 1))
             Select Case sLCase
                 Case "-name", "/name"
                     ' InStr is 1-based, so passing it as the 0-based start skips the colon.
                     ' Substring(6) gives "Srv1", and any later colons stay in the value.
-                    clientName = strArray(i).Substring(InStr(strArray(i), ":"))
+                    clientName = args(i).Substring(InStr(args(i), ":"))
                 Case "-address", "/address"
-                    clientIP = strArray(i).Substring(InStr(strArray(i), ":"))
+                    clientIP = args(i).Substring(InStr(args(i), ":"))
                 Case "-secret", "/secret"
-                    siteSecret = strArray(i).Substring(InStr(strArray(i), ":"))
+                    siteSecret = args(i).Substring(InStr(args(i), ":"))
                 Case Else
                     Usage()
                     Exit Sub

@@ -26,7 +26,7 @@ Module Module1
         Dim RADIUSService As ISdo
         Dim RADIUSServiceControl As ISdoServiceControl
         Dim RootNode As ISdo
-        Dim sLCase As String
+        Dim optionName As String
         Dim clientIP As String
         Dim clientName As String
         Dim siteSecret As String
@@ -39,8 +39,8 @@ Module Module1
         For i = 1 To 3
             ' The option name is the text before the first colon, lowercased. For "-NAME:Srv1"
             ' InStr gives 6 and Substring(0, 5) gives "-name".
-            sLCase = LCase(args(i).Substring(0, InStr(args(i), ":") - 1))
-            Select Case sLCase
+            optionName = LCase(args(i).Substring(0, InStr(args(i), ":") - 1))
+            Select Case optionName
                 Case "-name", "/name"
                     ' InStr is 1-based, so passing it as the 0-based start skips the colon.
                     ' Substring(6) gives "Srv1", and any later colons stay in the value.
